@@ -21,7 +21,9 @@ Public Class FrmSchedule
             Dim Item As New CtlItem
             Item.AddRow(New Label With {.Text = GetChildInnerText(CurrItemNode, "Name")})
             Item.AddRow(New Label With {.Text = GetChildInnerText(CurrItemNode, "Path") & " " & GetChildInnerText(CurrItemNode, "Parameters")})
-            Item.AddRow(New Label With {.Text = CalcNextRun(CurrItemNode, CType(GetChildInnerText(CurrItemNode, "LastRun"), Date).Date)})
+            Dim LastRun As Date
+            Date.TryParse(GetChildInnerText(CurrItemNode, "LastRun"), LastRun)
+            Item.AddRow(New Label With {.Text = CalcNextRun(CurrItemNode, LastRun.Date)})
             ctlSlider1.AddObject(Item)
         Next
     End Sub

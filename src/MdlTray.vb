@@ -113,6 +113,7 @@ Dim PrvFrmOpzioni As FrmOpzioni
         Dim FileStr As FileStream
 
         Dim NextRun As DateTime
+        Dim LastRun As DateTime
         LaunchExpired = False
 
         NodeList = PreferencesObj.SelectNodes("descendant::Item")
@@ -120,8 +121,10 @@ Dim PrvFrmOpzioni As FrmOpzioni
 
             BufLog = ""
 
-            ' Only the date of LastRun is used. The time of day always comes from ScheduleTime.
-            NextRun = CalcCurrentRun(CurrItemNode, CType(GetChildInnerText(CurrItemNode, "LastRun"), Date).Date)
+            ' Only the date of LastRun is used. The time of day always comes from ScheduleTime. A
+            ' missing or unreadable LastRun yields DateTime.MinValue, as for an Item never run.
+            DateTime.TryParse(GetChildInnerText(CurrItemNode, "LastRun"), LastRun)
+            NextRun = CalcCurrentRun(CurrItemNode, LastRun.Date)
 
             If NextRun < Now() Then
 

@@ -14,7 +14,7 @@ Public Class TrayTests
     End Sub
 
     Private Shared Function Item(ByVal Name As String, ByVal Path As String, ByVal Parameters As String, ByVal LastRun As Date, ByVal ScheduleTime As String) As String
-        Item = "<Item><Name>" & Name & "</Name><Path>" & Path & "</Path><Parameters>" & Parameters & "</Parameters><LastRun>" & LastRun.ToString("yyyy-MM-dd") & "</LastRun>"
+        Item = "<Item><Name>" & Name & "</Name><Path>" & Path & "</Path><Parameters>" & Parameters & "</Parameters><LastRun>" & If(LastRun = Nothing, "", LastRun.ToString("yyyy-MM-dd")) & "</LastRun>"
         If ScheduleTime <> "" Then Item &= "<ScheduleJob><ScheduleStep>Every Num Days</ScheduleStep><ScheduleUnit>1</ScheduleUnit><ScheduleTime>" & ScheduleTime & "</ScheduleTime></ScheduleJob>"
         Item &= "</Item>"
     End Function
@@ -54,7 +54,9 @@ Public Class TrayTests
         Dim Touched As String = AppPath() & "touched"
         File.Delete(Touched)
         File.Delete(Touched & "2")
-        WriteConfig(Item("Due", "/usr/bin/touch", Touched, Today.AddDays(-2), "00:00") &
+        File.Delete(Touched & "3")
+        WriteConfig(Item("New", "/usr/bin/touch", Touched & "3", Nothing, "00:00") &
+                    Item("Due", "/usr/bin/touch", Touched, Today.AddDays(-2), "00:00") &
                     Item("Broken", "/nonexistent/prog", "", Today.AddDays(-2), "00:00") &
                     Item("Later", "/usr/bin/touch", Touched & "2", Today, "00:00") &
                     Item("Default", "/usr/bin/touch", Touched & "2", Today, ""))
@@ -70,12 +72,13 @@ Public Class TrayTests
                                 End Sub
         Try
             Dim Limit As Date = Now.AddSeconds(45)
-            Do Until Boxes > 0 And File.Exists(Touched) Or Now > Limit
+            Do Until Boxes > 0 And File.Exists(Touched) And File.Exists(Touched & "3") Or Now > Limit
                 Application.DoEvents()
                 Threading.Thread.Sleep(50)
             Loop
             Assert.Equal(1, Boxes)
             Assert.True(File.Exists(Touched))
+            Assert.True(File.Exists(Touched & "3"))
             Dim Log As String = File.ReadAllText(AppPath() & "ScheduleLog.txt")
             Assert.Contains(" - Schedule Due (" & Tray().Text & ")", Log)
             Assert.Contains(" - Lancio /usr/bin/touch " & Touched, Log)
@@ -85,6 +88,7 @@ Public Class TrayTests
             Assert.False(File.Exists(Touched & "2"))
 
             Assert.Equal(Today, CDate(SavedItem("Due")("LastRun").InnerText))
+            Assert.Equal(Today, CDate(SavedItem("New")("LastRun").InnerText))
             Assert.Equal(Today.AddDays(-2).ToString("yyyy-MM-dd"), SavedItem("Broken")("LastRun").InnerText)
             Assert.Equal(Today.ToString("yyyy-MM-dd"), SavedItem("Later")("LastRun").InnerText)
             Assert.Equal("13:00", SavedItem("Default").SelectSingleNode("ScheduleJob/ScheduleTime").InnerText)
@@ -97,7 +101,8 @@ Public Class TrayTests
     <Fact>
     Public Sub ScheduleWindowListsEachItemWithItsNextRunEachTimeItOpens()
         WriteConfig(Item("First", "/bin/true", "a b", Today.AddDays(-1), "13:00") &
-                    Item("Second", "/bin/false", "", Today, "08:30"))
+                    Item("Second", "/bin/false", "", Today, "08:30") &
+                    Item("New", "/bin/true", "", Nothing, "13:00"))
         ShowInTray()
         Try
             For Each Opening As Integer In {1, 2}
@@ -105,10 +110,11 @@ Public Class TrayTests
                 Dim Frm As FrmSchedule = Application.OpenForms.OfType(Of FrmSchedule).Single
                 Assert.Equal("Schedule - Schedule-Me " & AppVersion(), Frm.Text)
                 Dim Slider As CtlSlider = Frm.Controls(0)
-                Assert.Equal(2, Slider.RowCount)
+                Assert.Equal(3, Slider.RowCount)
                 Dim Rows = Function(Row As CtlItem) {Row(1).Text, Row(2).Text, Row(3).Text}
                 Assert.Equal({"First", "/bin/true a b", Today.AddHours(13).ToString}, Rows(Slider(1)))
                 Assert.Equal({"Second", "/bin/false ", Today.AddDays(1).AddHours(8.5).ToString}, Rows(Slider(2)))
+                Assert.Equal({"New", "/bin/true ", Today.AddHours(13).ToString}, Rows(Slider(3)))
                 Frm.Close()
             Next
         Finally
