@@ -165,8 +165,8 @@ Dim PrvFrmOpzioni As FrmOpzioni
     ''' <summary>
     ''' Adds the day interval at least once, then repeats until the date is today or later, then
     ''' adds ScheduleTime. Example: LastRun 1 March, interval 3, today 5 March gives 4 March, then 7
-    ''' March, and with 13:00 the result is 7 March 13:00. ScheduleUnit must be a positive number of
-    ''' days for the loop to reach today.
+    ''' March, and with 13:00 the result is 7 March 13:00. The interval is at least 1 day, so the
+    ''' loop always reaches today.
     ''' </summary>
     Friend Function CalcCurrentRun(ByVal Nodo As XmlNode, ByVal StartDate As DateTime) As DateTime
         Dim StartTime As DateTime
@@ -212,8 +212,9 @@ Dim PrvFrmOpzioni As FrmOpzioni
         End If
 
 		Dim RetValue As Integer
-		' A ScheduleUnit that is not a whole number yields 0.
-		Integer.TryParse(GetChildInnerText(JobNode, "ScheduleUnit"), RetValue)
+		' A ScheduleUnit that is not a whole number of at least 1 counts as 1 day, as in the
+		' default ScheduleJob.
+		If Not Integer.TryParse(GetChildInnerText(JobNode, "ScheduleUnit"), RetValue) Or RetValue < 1 Then RetValue = 1
 		Return RetValue
 	End Function
 

@@ -149,7 +149,8 @@ Public Class TrayTests
 
     ''' <summary>
     ''' CalcCurrentRun steps by ScheduleUnit days at least once, until the date is today or later,
-    ''' then adds ScheduleTime; an unreadable ScheduleTime gives midnight.
+    ''' then adds ScheduleTime; an unreadable ScheduleTime gives midnight, and a ScheduleUnit
+    ''' below 1 counts as 1.
     ''' </summary>
     <Fact>
     Public Sub CurrentRunStepsPastTodayAndAddsTheTime()
@@ -159,6 +160,8 @@ Public Class TrayTests
         Assert.Equal(Today.AddDays(3).AddHours(13), CalcCurrentRun(Doc.DocumentElement, Today))
         Doc.SelectSingleNode("//ScheduleTime").InnerText = "never"
         Assert.Equal(Today.AddDays(3), CalcCurrentRun(Doc.DocumentElement, Today))
+        Doc.SelectSingleNode("//ScheduleUnit").InnerText = "0"
+        Assert.Equal(Today, CalcCurrentRun(Doc.DocumentElement, Today.AddDays(-4)))
     End Sub
 
 End Class
