@@ -288,12 +288,14 @@ Module MdlUtilXML
         OpenXML.XmlResolver = Nothing
         Try
             OpenXML.Load(Path)
-        Catch
+        Catch When Not IO.File.Exists(Path)
+            ' Only a missing file is made anew. One that exists but cannot be loaded is left as it
+            ' is, and the error goes to the caller.
         End Try
         If OpenXML.HasChildNodes Then
-            ' Any document whose first node is not Config is discarded, and the file at Path is
+            ' Any document whose root element is not Config is discarded, and the file at Path is
             ' overwritten with a new one.
-            If Not OpenXML.FirstChild.Name = "Config" Then OpenXML.RemoveAll()
+            If Not OpenXML.DocumentElement.Name = "Config" Then OpenXML.RemoveAll()
         End If
         If Not OpenXML.HasChildNodes Then 'Creo un nuovo file xml
             OpenXML = GetNewXmlDocument()

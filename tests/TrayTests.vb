@@ -31,9 +31,10 @@ Public Class TrayTests
     End Function
 
     <Theory>
-    <InlineData("")>
-    <InlineData("<Other/>")>
-    Public Sub StartShowsTheTrayMenuAndMakesConfig(ByVal OldConfig As String)
+    <InlineData("", False)>
+    <InlineData("<Other/>", False)>
+    <InlineData("<?xml version=""1.0""?><Config><AppVersion>old</AppVersion></Config>", True)>
+    Public Sub StartShowsTheTrayMenuAndMakesConfig(ByVal OldConfig As String, ByVal Kept As Boolean)
         File.Delete(AppPath() & "Config.xml")
         If OldConfig <> "" Then File.WriteAllText(AppPath() & "Config.xml", OldConfig)
         ShowInTray()
@@ -43,10 +44,18 @@ Public Class TrayTests
             Dim Doc As New XmlDocument
             Doc.Load(AppPath() & "Config.xml")
             Assert.Equal("Config", Doc.DocumentElement.Name)
-            Assert.NotNull(Doc.SelectSingleNode("/Config/AppVersion"))
+            Assert.Equal(If(Kept, "old", AppVersion()), Doc.SelectSingleNode("/Config/AppVersion").InnerText)
         Finally
             Click("MnuEsci")
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub StartStopsOnAConfigItCannotReadAndLeavesIt()
+        File.WriteAllText(AppPath() & "Config.xml", "<Config><Item>")
+        Assert.ThrowsAny(Of XmlException)(Sub() ShowInTray())
+        Tray().Visible = False
+        Assert.Equal("<Config><Item>", File.ReadAllText(AppPath() & "Config.xml"))
     End Sub
 
     <Fact>
