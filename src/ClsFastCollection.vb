@@ -82,7 +82,8 @@ Friend Class ClsFastCollection
 		If Item Is Nothing Then Exit Sub
 		If Index = 1 Then
 			FirstItem = FirstItem.NextNodo
-		ElseIf Index = ItemCount Then
+		End If
+		If Index = ItemCount Then
 			LastItem = LastItem.PrecNodo
 		End If
 		If Not Item.PrecNodo Is Nothing Then Item.PrecNodo.NextNodo = Item.NextNodo
@@ -100,7 +101,7 @@ Friend Class ClsFastCollection
 		Dim Item As PrvNodo
 		Dim ItemId As Integer
 		PrvEnumerator.Reset()
-		PrvEnumerator.MoveNext()
+		If Not PrvEnumerator.MoveNext() Then Exit Sub
 		ItemId = 1
 		Do
 			Item = PrvEnumerator.CurrNodo
@@ -175,11 +176,13 @@ Friend Class ClsFastCollection
         Friend Function GetLast() As Object
             CurrItem = BaseRef.LastItem
             CurrItemId = BaseRef.ItemCount
+            If CurrItem Is Nothing Then CurrItemId = -1 : Return Nothing
             Return (CurrItem.ObjRef)
         End Function
         Friend Function GetNext() As Object
-            ' After its node was removed, the cursor continues from the first item.
-            If CurrItem.IsInvalid Then
+            ' After its node was removed, after the end or after Reset, the cursor continues from
+            ' the first item.
+            If CurrItem Is Nothing OrElse CurrItem.IsInvalid Then
                 CurrItem = BaseRef.FirstItem
                 CurrItemId = 1
             Else
