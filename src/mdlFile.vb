@@ -22,7 +22,7 @@ Module MdlFile
     Friend Function GetFilePath(ByVal St As String) As String
         St = St.Replace("\", "/")
         'se v e una directory chiudo con "/" 
-        If File.GetAttributes(St) And FileAttributes.Directory Then St = AggiustaPath(St)
+        If Directory.Exists(St) Then St = AggiustaPath(St)
         ' Example: "C:/a/b.txt" gives "C:/a/".
         Dim Pos As Integer = InStrRev(St, "/", St.Length)
         If Pos > 0 Then Return Left(St, Pos)
@@ -151,6 +151,8 @@ Module MdlFile
         Try
             ObjFile.Write(Buffer, 0, 1)
         Catch
+            ' The caller learns that the byte was not written.
+            Throw
         End Try
     End Sub
 
@@ -219,13 +221,15 @@ Module MdlFile
 
         byte_letto = FRead1(ObjFile, Buffer)
 
-        ' Skips one leading CR or LF, so the LF of a CRLF left by the previous line is consumed.
-        If Buffer = 13 Or Buffer = 10 Then byte_letto = FRead1(ObjFile, Buffer)
-
         While Not (Buffer = 13 Or Buffer = 10 Or byte_letto = 0)
             St &= Chr(Buffer)
             byte_letto = FRead1(ObjFile, Buffer)
         End While
+
+        ' A CR takes the LF of a CRLF with it; any other byte after the CR is left for the next line.
+        If Buffer = 13 And byte_letto > 0 Then
+            If FRead1(ObjFile, Buffer) > 0 And Buffer <> 10 Then ObjFile.Seek(-1, SeekOrigin.Current)
+        End If
 
         Return byte_letto
 
