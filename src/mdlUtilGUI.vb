@@ -7,8 +7,8 @@ Module MdlUtilGUI
 
         Ts = CLng(DateAndTime.Timer * 1000)
         ' Pumps messages at most once every 300 ms; the static timestamps are shared by all
-        ' callers.
-        If Ts - T0 > 300 Then
+        ' callers. Timer starts again from 0 at midnight, which also pumps.
+        If Ts - T0 > 300 Or Ts < T0 Then
             T0 = Ts
             Application.DoEvents()
             Return True
