@@ -168,7 +168,7 @@ Module UtilString
     End Function
 
     Friend Function Now2LogString() As String
-        Return DateTime.Now.ToString("yyyyMMdd hhmmss ")
+        Return DateTime.Now.ToString("yyyyMMdd HHmmss ")
     End Function
 
     ''' <summary>
@@ -229,7 +229,8 @@ Module UtilString
     ''' <summary>
     ''' Finds the pattern's characters in order within the base, ignoring case. The percentage found
     ''' is divided by one plus the number of gaps after a matched run. For example, base "abc" with
-    ''' pattern "ac" gives 100/2 = 50. Mismatches before the first match cost nothing.
+    ''' pattern "ac" gives 100/2 = 50. Mismatches before the first match cost nothing. An empty
+    ''' pattern is all found and gives 100.
     ''' </summary>
     Friend Function StringPatternMatchRate(ByVal StringBase As String, ByVal Pattern As String) As Byte
         'Cerca una stringa all'interno del campo data e ritorna la rata di corrispondenza
@@ -240,6 +241,7 @@ Module UtilString
         Dim Match As Integer = 0
         Dim LastMatch As Byte = 0
         Dim Miss As Integer = 0
+        If CP.Length = 0 Then Return 100
         Do Until i >= CB.Length Or PI >= CP.Length
             If CB(i) = CP(PI) Then
                 PI += 1
