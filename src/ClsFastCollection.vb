@@ -99,10 +99,8 @@ Friend Class ClsFastCollection
 	''' </summary>
 	Friend Sub Remove(ByVal Key As String)
 		Dim Item As PrvNodo
-		Dim ItemId As Integer
 		PrvEnumerator.Reset()
 		If Not PrvEnumerator.MoveNext() Then Exit Sub
-		ItemId = 1
 		Do
 			Item = PrvEnumerator.CurrNodo
 			If Item.KeyString = Key Then
@@ -115,8 +113,6 @@ Friend Class ClsFastCollection
 				ItemCount = ItemCount - 1
 				Exit Sub
 			End If
-			Item = Item.NextNodo
-			ItemId = ItemId + 1
 		Loop While PrvEnumerator.MoveNext()
 	End Sub
 
