@@ -316,9 +316,7 @@ Module MdlUtilXML
     End Function
 
     Friend Function GetChildNode(ByVal Nodo As XmlNode, ByVal Query As String) As XmlNode
-        Nodo = Nodo.SelectNodes(Query).Item(0)
-        If Nodo Is Nothing Then Return Nothing
-        Return Nodo
+        Return Nodo.SelectNodes(Query).Item(0)
     End Function
 
     Friend Sub SetChildInnerText(ByVal Nodo As XmlNode, ByVal Query As String, ByVal Text As String)

@@ -177,7 +177,6 @@ Module MdlFile
 
 
     Friend Sub FWrite(ByVal ObjFile As FileStream, ByVal Dato As Long)
-        Dim Buffer(1) As Byte
         ' Writes the low four bytes, most significant first: 258 gives 00 00 01 02. Higher bytes
         ' are dropped.
         Dim Pow As Long = 4294967296 '256^4
