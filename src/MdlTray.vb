@@ -222,10 +222,7 @@ Dim PrvFrmOpzioni As FrmOpzioni
 
         Dim JobNode As XmlNode
         JobNode = Nodo.SelectNodes("ScheduleJob").Item(0)
-        If JobNode Is Nothing Then
-            DateTime.TryParse("", GetScheduleDayTime)
-            Exit Function
-        End If
+        If JobNode Is Nothing Then Return DateTime.MinValue
         ' An unparsable ScheduleTime yields DateTime.MinValue, so the run time becomes midnight.
         DateTime.TryParse(GetChildInnerText(JobNode, "ScheduleTime"), GetScheduleDayTime)
 
