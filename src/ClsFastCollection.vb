@@ -191,9 +191,8 @@ Friend Class ClsFastCollection
 
         ''' <summary>
         ''' Starts from whichever of the first item, the last item or the current cursor looks
-        ''' closest. Rel1 is the distance from the end and Rel2 the distance from the cursor.
-        ''' Example: with Count 10, cursor at 9 and ItemId 3, Rel2 is 6 and Rel1 is 7, so the walk
-        ''' goes two steps from the first item.
+        ''' closest. Example: with Count 10, cursor at 9 and ItemId 3, DistanceFromCursor is 6 and
+        ''' DistanceFromLast is 7, so the walk goes two steps from the first item.
         ''' </summary>
         Default Friend ReadOnly Property GetNodoId(ByVal ItemId As Integer) As PrvNodo
             Get
@@ -206,13 +205,13 @@ Friend Class ClsFastCollection
                     GetFirst()
                     If CurrItem Is Nothing Then Return Nothing
                 End If
-                Dim Rel1 As Integer
-                Dim Rel2 As Integer
-                Rel1 = BaseRef.ItemCount - ItemId
-                Rel2 = System.Math.Abs(ItemId - CurrItemId)
+                Dim DistanceFromLast As Integer
+                Dim DistanceFromCursor As Integer
+                DistanceFromLast = BaseRef.ItemCount - ItemId
+                DistanceFromCursor = System.Math.Abs(ItemId - CurrItemId)
 
-                If ItemId < Rel2 Then
-                    If ItemId < Rel1 Then
+                If ItemId < DistanceFromCursor Then
+                    If ItemId < DistanceFromLast Then
                         '  Go First
                         CurrItem = BaseRef.FirstItem
                         CurrItemId = 1
@@ -238,7 +237,7 @@ Friend Class ClsFastCollection
                         If CurrItem Is Nothing Then Return Nothing
                         Return (CurrItem)
                     End If
-                ElseIf Rel2 < Rel1 Then
+                ElseIf DistanceFromCursor < DistanceFromLast Then
                     '  go from here
                     If CurrItemId < ItemId Then
                         Do
