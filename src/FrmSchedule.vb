@@ -21,8 +21,8 @@ Public Class FrmSchedule
             Dim Item As New CtlItem
             Item.AddRow(New Label With {.Text = GetChildInnerText(CurrItemNode, "Name")})
             Item.AddRow(New Label With {.Text = GetChildInnerText(CurrItemNode, "Path") & " " & GetChildInnerText(CurrItemNode, "Parameters")})
-            Dim LastRun As Date
-            Date.TryParse(GetChildInnerText(CurrItemNode, "LastRun"), LastRun)
+            Dim LastRun As DateTime
+            DateTime.TryParse(GetChildInnerText(CurrItemNode, "LastRun"), LastRun)
             Item.AddRow(New Label With {.Text = CalcNextRun(CurrItemNode, LastRun.Date)})
             ctlSlider1.AddObject(Item)
         Next
