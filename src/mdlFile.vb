@@ -148,12 +148,8 @@ Module MdlFile
     Friend Sub FWrite(ByVal ObjFile As FileStream, ByVal Dato As Byte)
         Dim Buffer(1) As Byte
         Buffer(0) = Dato
-        Try
-            ObjFile.Write(Buffer, 0, 1)
-        Catch
-            ' The caller learns that the byte was not written.
-            Throw
-        End Try
+        ' A failed write reaches the caller.
+        ObjFile.Write(Buffer, 0, 1)
     End Sub
 
 
